@@ -1,0 +1,282 @@
+Imports System
+Imports System.Collections.Generic
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading
+Imports System.Threading.Tasks
+
+Namespace ZENTATRA
+    Class ZENTATRAServer
+
+#Region "Declarations New"
+
+        Protected Const defaultport As Integer = 58729
+
+        Protected Const connectionQueue As Integer = 100
+
+        Protected Const threadPoolMin As Integer = 500
+        Protected nics As List(Of IPAddress) = New List(Of IPAddress)
+        Protected listeners As List(Of ZENTATRAListener) = New List(Of ZENTATRAListener)
+        Protected m_tempRnd As Random = New Random
+
+#End Region
+
+
+#Region "Methods"
+
+        Protected PacketVersionInBytes As Byte()
+        Protected HybridPacketVersionInBytes As Byte()
+        Protected FENREVELVersionInBytes As Byte()
+
+        Private Sub LogThreads()
+        End Sub
+
+        Public Sub StartListening()
+            StartListening(defaultport)
+        End Sub
+
+        Public Sub StartListening(port As Integer)
+            StartListening(Nothing, port)
+        End Sub
+
+        Public Sub StartListening(ipaddr As IPAddress, port As Integer)
+            Try
+                PacketVersionInBytes = BitConverter.GetBytes(CDbl(1))
+                HybridPacketVersionInBytes = BitConverter.GetBytes(CDbl(2))
+                FENREVELVersionInBytes = BitConverter.GetBytes(CShort(ModuleCommon.OPCSystemsVersionNumber))
+
+                'start threadpool with larger number of available workers to handle multiple threads handling new server connections
+                ThreadPool.SetMinThreads(threadPoolMin, threadPoolMin)
+
+                If ipaddr Is Nothing Then
+                    nics.Add(IPAddress.Any)
+                Else
+                    nics.Add(ipaddr)
+                End If
+
+                For Each nic As IPAddress In nics
+                    Dim ipd As IPEndPoint = New IPEndPoint(nic, port)
+                    Dim listener As ZENTATRAListener = New ZENTATRAListener(ipd)
+                    listeners.Add(listener)
+
+                    listener.Start(connectionQueue)
+                    AcceptConnection(listener)
+                Next
+
+            Catch ex As Exception
+            End Try
+        End Sub
+
+        Public Sub StopListening()
+            For Each listener As ZENTATRAListener In listeners
+                Try
+                    listener.Stop()
+                Catch ex As Exception
+
+                End Try
+            Next
+        End Sub
+
+        Private Sub ProcessData(requestData As Byte(), state As ZENTATRAState)
+            Task.Run(
+                Sub()
+                    Dim returnData As Byte()
+                    Try
+
+                        If Not state.InvalidPacket And Not state.Disable Then
+                            returnData = ModuleCommon.SecureWCFOPCSystems(requestData, state.UseProtobuf, state.HandShakeIsZero)
+                        End If
+
+                        If returnData Is Nothing Then
+                            If state.HandShakeIsZero Then
+                                state.Disable = True
+                            End If
+
+                            returnData = New Byte() {}
+                        Else
+                            If state.HandShakeIsZero Then state.HandShakeIsZero = False
+                        End If
+
+                        'register tcp
+                        Dim headerLength As Integer = 8
+                        Dim contentLength As Byte() = {}
+
+                        If state.UseProtobuf Or state.UseHybrid Then
+                            headerLength = 22
+                        End If
+
+                        If state.UseProtobuf Or state.UseHybrid Then
+                            Dim abOffset As Short = 0
+                            If state.HandShakeOffset = 0 Then
+                                state.HandShakeOffset = CShort(m_tempRnd.Next((10000)))
+                                If state.HandShakeOffset = 0 Then state.HandShakeOffset = 4813 'reset just in that chance it is zero even though it shouldn't be
+                                abOffset = CShort(state.HandShakeOffset + 4811)
+                            End If
+
+                            state.HandShake = m_tempRnd.Next(1073736821)
+                            If state.HandShake = 0 Then state.HandShake = 1 'shouldn't be zero, but that's not a big deal
+                            If state.UseProtobuf Then
+                                Dim serStream As IO.MemoryStream = New IO.MemoryStream
+                                Dim TCPInit As New Server_Send
+                                TCPInit.Version = 1
+                                TCPInit.FENREVELVersion = CShort(ModuleCommon.OPCSystemsVersionNumber)
+                                TCPInit.Handshake = state.HandShake + state.ClientHandshake - state.HandShakeOffset
+                                TCPInit.Offset = abOffset
+                                TCPInit.Length = returnData.Length
+                                ProtoBuf.Serializer.Serialize(serStream, TCPInit)
+                                contentLength = serStream.ToArray
+                            ElseIf state.UseHybrid Then
+                                contentLength = ClassByteConvert.ToByte(New Object() {
+                                    1,
+                                    ModuleCommon.OPCSystemsVersionNumber,
+                                    state.HandShake + state.ClientHandshake - state.HandShakeOffset,
+                                    abOffset,
+                                    returnData.Length
+                                })
+                            End If
+
+
+                            Dim np2 As Integer = contentLength.Length + 12
+
+                            Dim sendBytes As Byte() = New Byte(returnData.Length + np2 - 1) {}
+                            If state.UseProtobuf Then
+                                Array.Copy(PacketVersionInBytes, sendBytes, 8)
+                            ElseIf state.UseHybrid Then
+                                Array.Copy(HybridPacketVersionInBytes, sendBytes, 8)
+                            End If
+                            Array.Copy(BitConverter.GetBytes(contentLength.Length), 0, sendBytes, 8, 4)
+                            Array.Copy(contentLength, 0, sendBytes, 12, contentLength.Length)
+                            Array.Copy(returnData, 0, sendBytes, np2, returnData.Length)
+
+                            state.Stream.WriteAsync(sendBytes, 0, sendBytes.Length)
+                        Else
+                            Dim sendBytes(returnData.Length + headerLength - 1) As Byte
+
+                            Array.Copy(BitConverter.GetBytes(CDbl(returnData.Length)), 0, sendBytes, headerLength - 8, 8)
+                            Array.Copy(returnData, 0, sendBytes, headerLength, returnData.Length)
+
+                            state.Stream.WriteAsync(sendBytes, 0, sendBytes.Length)
+                        End If
+                        LogThreads()
+
+                    Catch ex As Exception
+                    End Try
+                End Sub)
+        End Sub
+
+        Private Async Sub AcceptConnection(listener As ZENTATRAListener)
+            If listener IsNot Nothing AndAlso listener.IsActive Then
+
+                Try
+                    Dim client = Await listener.AcceptTcpClientAsync()
+                    ReadClientAsync(New ZENTATRAState(client))
+                    AcceptConnection(listener)
+                Catch ex As Exception
+
+                End Try
+
+            End If
+        End Sub
+
+        Private Async Sub ReadClientAsync(state As ZENTATRAState)
+            Try
+                Dim numberOfBytesRead As Integer = Await state.Stream.ReadAsync(state.Buffer, 0, state.Buffer.Length)
+                Try
+                    Dim bufferOffset = 0
+                    Dim contentByteLength As Integer = 0
+                    If 0 < numberOfBytesRead Then
+                        Dim invalidPacket As Boolean = False
+                        Dim contentType As Integer
+                        If state.BytesRead = 0 Then
+
+                            Dim headerOne As Double = BitConverter.ToDouble(state.Buffer, 0)
+                            If headerOne > 0 And headerOne < 3 Then
+                                Dim byteOffset As Integer = BitConverter.ToInt32(state.Buffer, 8)
+                                If byteOffset < 0 OrElse byteOffset > numberOfBytesRead - 12 Then
+                                    Throw New IO.InvalidDataException("Header length does not fit the received data.")
+                                End If
+
+                                Dim contentTypeBytes(byteOffset - 1) As Byte
+                                For i As Integer = 0 To byteOffset - 1
+                                    contentTypeBytes(i) = state.Buffer(12 + i)
+                                Next
+                                If headerOne = 1 Then
+                                    Dim ser As Client_Send = ProtoBuf.Serializer.Deserialize(Of Client_Send)(New IO.MemoryStream(contentTypeBytes))
+                                    state.ClientHandshake = ser.ClientHandshake
+                                    contentType = ser.Handshake
+                                    state.ContentLength = ser.Length
+                                ElseIf headerOne = 2 Then
+                                    Dim ser() As Object = ClassByteConvert.FromByte(contentTypeBytes)
+                                    state.ClientHandshake = CInt(ser(1))
+                                    contentType = CInt(ser(2))
+                                    state.ContentLength = CDbl(ser(3))
+                                End If
+
+                                If contentType <> 0 AndAlso contentType <> state.HandShake + 2184 Then
+                                    invalidPacket = True
+                                End If
+
+                                bufferOffset = 12 + byteOffset
+
+                                If headerOne = 1 Then
+                                    state.UseProtobuf = True
+                                ElseIf headerOne = 2 Then
+                                    state.UseHybrid = True
+                                End If
+
+                                If contentType = 0 Then
+                                    state.HandShakeIsZero = True
+                                End If
+
+                                If invalidPacket Then state.InvalidPacket = True
+                            Else
+                                state.UseProtobuf = False
+                                state.UseHybrid = False
+                                state.ContentLength = headerOne
+
+                                bufferOffset = 8
+                            End If
+
+                            state.ReceiveBufferSize = CInt(state.ContentLength)
+                        End If
+
+                        contentByteLength = numberOfBytesRead - bufferOffset
+
+                        Dim bytesRead(contentByteLength - 1) As Byte
+                        Array.Copy(state.Buffer, bufferOffset, bytesRead, 0, contentByteLength)
+
+                        state.ResetBuffer()
+
+                        state.Data.AddRange(bytesRead)
+                        state.BytesRead += bytesRead.Length
+
+                        If Not state.Stream.DataAvailable AndAlso state.BytesRead >= state.ContentLength Then
+                            Dim packet As Byte() = state.Data.ToArray()
+                            state.Reset()
+
+                            If Not state.InvalidPacket Then
+                                ProcessData(packet, state)
+                            End If
+                        End If
+
+                        ReadClientAsync(state)
+
+                    End If
+
+                    LogThreads()
+                Catch ex As Exception
+                    LogThreads()
+
+                End Try
+            Catch ex As Exception
+
+            End Try
+        End Sub
+
+#End Region
+
+
+    End Class
+
+
+End Namespace
