@@ -40,7 +40,7 @@ Public Class ClassByteConvert
 
     End Function
 
-    Public Shared Function ToByte(ByVal ValuesArray As Object()) As Byte()
+    Public Shared Function ToByte(ByVal ParamArray ValuesArray As Object()) As Byte()
 
         If ValuesArray Is Nothing Then Return Nothing
 

@@ -72,7 +72,7 @@ Partial Module ModuleCommon
 
                 Case "GetDefaultProperties"
                     Response(0) = "Success"
-                    Dim Props As New ClassFENREVELProperties
+                    Dim Props As New ClassOASProperties
                     Dim pl As New List(Of ClassProperty)
 
                     Select Case ConfigType
@@ -81,9 +81,9 @@ Partial Module ModuleCommon
                     End Select
 
                     If UseProtobuf = True Then
-                        Dim ArrayOfValues() As FENREVEL_Property = CType(Props.ConvertPropertiesToArray(pl, ConvertPropertiesVersion, True), FENREVEL_Property())
+                        Dim ArrayOfValues() As OAS_Property = CType(Props.ConvertPropertiesToArray(pl, ConvertPropertiesVersion, True), OAS_Property())
                         Dim ms As New MemoryStream
-                        ProtoBuf.Serializer.Serialize(Of FENREVEL_Property())(ms, ArrayOfValues)
+                        ProtoBuf.Serializer.Serialize(Of OAS_Property())(ms, ArrayOfValues)
                         PackedValueFromResponse.PackedValueFromResponse = ms.ToArray
                         PackedValueFromResponse.Success = True
                         Return PackedValueFromResponse
@@ -100,9 +100,9 @@ Partial Module ModuleCommon
                             If UseProtobuf = True Then
                                 Dim lvr As Object() = CType(SecureGetLicenseValues(SecUserName, SecPasswordEncrypted, ConvertPropertiesVersion, True), Object())
                                 If lvr(0) = "Success" Then
-                                    Dim vals As FENREVEL_Property() = CType(lvr(1), FENREVEL_Property())
+                                    Dim vals As OAS_Property() = CType(lvr(1), OAS_Property())
                                     Dim ms As New MemoryStream
-                                    ProtoBuf.Serializer.Serialize(Of FENREVEL_Property())(ms, vals)
+                                    ProtoBuf.Serializer.Serialize(Of OAS_Property())(ms, vals)
                                     PackedValueFromResponse.PackedValueFromResponse = ms.ToArray
                                     PackedValueFromResponse.Success = True
                                 Else

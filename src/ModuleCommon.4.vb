@@ -23,12 +23,13 @@ Partial Module ModuleCommon
 
 #Region "Declarations"
 
-   Friend ExpirationMonth As Integer
-   Friend ExpirationDay As Integer
-   Friend ExpirationYear As Integer
+   ' The defaults LoadLicenseFile gives a licence without data, so that the date is valid.
+   Friend ExpirationMonth As Integer = 1
+   Friend ExpirationDay As Integer = 1
+   Friend ExpirationYear As Integer = 2000
    Public LicenseDemoMode As Boolean
    Private m_NumberOfInvalidCPUCodes As Integer
-   Public LicenseSerialNumber As String
+   Public LicenseSerialNumber As String = ""
    Friend OEM_Contact_Company_for_Maintenance_Renewal As String
 
 #End Region

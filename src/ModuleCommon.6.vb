@@ -71,7 +71,8 @@ Partial Module ModuleCommon
 
                     CurrentLicenseCode = RawLicenseCode()
 
-                    CurrentLicenseCode = CurrentLicenseCode.Remove(0, 0)
+                    ' Drops the "A" marker, as the two other kill paths do.
+                    CurrentLicenseCode = CurrentLicenseCode.Remove(0, 1)
                     ' Prepends an eight-digit local date, year-month-day, zero padded. For
                     ' example, month 3 and day 7 contribute "0307" after the year.
                     CurrentLicenseCode = System.DateTime.Now.Year.ToString("0000") & System.DateTime.Now.Month.ToString("00") & System.DateTime.Now.Day.ToString("00") & CurrentLicenseCode
@@ -83,6 +84,7 @@ Partial Module ModuleCommon
                     LicenseKey = ""
                     LicenseDemoDate = System.DateTime.Now.AddYears(-1000)
                     SaveLicenseFile(False, True)
+                    LicenseString = "License was Killed"
                     Return CurrentLicenseCode
 
 
@@ -174,8 +176,6 @@ Partial Module ModuleCommon
                     ' from now on.
                     LicenseDemoDate = System.DateTime.Now.AddYears(-1000)
                     SaveLicenseFile(False, True)
-                    ' Set only on this path. The unsecured KillLicense case in GetOPCSystemsObject
-                    ' leaves LicenseString unchanged.
                     LicenseString = "License was Killed"
 
                     ReturnValue(0) = "Success"

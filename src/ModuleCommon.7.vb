@@ -57,7 +57,7 @@ Partial Module ModuleCommon
         If LicenseDemoMode Then
             Return ""
         End If
-        ' Throws unless the expiration fields form a valid date, e.g. all zero.
+        ' The expiration fields start at 1/1/2000, so they form a valid date until a licence sets them.
         Dim ExpirationAsDate = New DateTime(ExpirationYear, ExpirationMonth, ExpirationDay)
         If DateTime.Now > ExpirationAsDate Then
             Return "Maintenance expired on " & ExpirationAsDate.ToLongDateString

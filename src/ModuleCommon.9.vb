@@ -24,7 +24,7 @@ Partial Module ModuleCommon
     Public PCL_License As Boolean
 
     Private m_UpdateAllLicenses As Boolean
-    Private m_LicenseArray() As Object
+    Private m_LicenseArray(36) As Object
 
     Private Sub SetLicenseArray()
         m_LicenseArray(0) = 2

@@ -1,5 +1,6 @@
 Module Program
     Private shuttingDown As Boolean = False
+    Private m_Server As ZENTATRA.ZENTATRAServer
 
     Sub Main(args As String())
         ' Any startup or wait exception is printed and ends Main.
@@ -42,5 +43,17 @@ Module Program
 
     End Sub
 
+    ''' <summary>
+    ''' Listens for the configuration program and the engines on the ZENTATRA port, 58729.
+    ''' </summary>
+    Sub StartTCP()
+        m_Server = New ZENTATRA.ZENTATRAServer
+        m_Server.StartListening()
+    End Sub
+
+    Sub StopTCP()
+        m_ContainerTimer.Dispose()
+        m_Server.StopListening()
+    End Sub
 
 End Module
