@@ -20,16 +20,21 @@ Module HostHelpers
     End Function
 
     ''' <summary>
-    ''' A client connected to the host that has sent GetVersion first, as the handshake wants.
+    ''' A client connected to the host that has sent GetVersion first, as the handshake wants:
+    ''' protobuf frames, or legacy object arrays in hybrid or legacy frames. The server keeps one
+    ''' framing per connection.
     ''' </summary>
-    Function Connect(Optional UseProtobuf As Boolean = True) As ZENTATRAClient
-        Dim Client As New ZENTATRAClient With {.UseProtobuf = UseProtobuf}
+    Function Connect() As ZENTATRAClient
+        Dim Client As New ZENTATRAClient
         Client.Connect("127.0.0.1", HostPort)
-        If UseProtobuf Then
-            Send(Of Response_GetVersion_6)(Client, 300, 6)
-        Else
-            Legacy(Client, "GetVersion", 1)
-        End If
+        Send(Of Response_GetVersion_6)(Client, 300, 6)
+        Return Client
+    End Function
+
+    Function ConnectLegacy(Optional Hybrid As Boolean = False) As ZENTATRAClient
+        Dim Client As New ZENTATRAClient With {.UseProtobuf = Hybrid}
+        Client.Connect("127.0.0.1", HostPort)
+        Legacy(Client, "GetVersion", 1)
         Return Client
     End Function
 
