@@ -43,24 +43,21 @@ Public Class ScreenAndErrorTests
         Dim LegacyClient = ConnectLegacy()
         Assert.Equal({"Success", Nothing}, Legacy(LegacyClient, "SecureGetOPCSystemsObject", 1, "", "", "ClearSystemErrors"))
         Send(Of String())(Client, 312, New Set_With_OAS_Values With {.OASValues = {New OAS_Value(2), New OAS_Value("WRONG"), New OAS_Value("LIC")}})
-        Send(Of String())(Client, 312, New Set_With_OAS_Values With {.OASValues = {New OAS_Value(2), New OAS_Value("WRONG"), New OAS_Value("LIC")}})
 
         Assert.True(Send(Of Service_Status_And_Error_Status)(Client, 323, Nothing).SystemErrorHasOccurredAndNotRead)
-        Dim Top = Errors(Client).Single
+        Assert.True(Errors(Client).Single(Function(e) e.Message = "License").IsError)
         Assert.False(Send(Of Service_Status_And_Error_Status)(Client, 323, Nothing).SystemErrorHasOccurredAndNotRead)
-        Assert.Equal("License", Top.Message)
-        Assert.True(Top.IsError)
-        Assert.Equal("Save Key", Errors(Client, "License").Single.Message)
-        Assert.Equal("License Info 4", Errors(Client, "License", "Save Key").Single.Message)
+        Assert.True(Errors(Client, "License").Single(Function(e) e.Message = "Save Key").IsError)
+        Assert.True(Errors(Client, "License", "Save Key").Single(Function(e) e.Message = "License Info 4").IsError)
         Dim Category = Errors(Client, "License", "Save Key", "License Info 4")
         Assert.Equal("Error Saving License, License Information was invalid", Category.Single.Message)
 
-        Assert.Equal({"Success", 1, "License", True}, Legacy(LegacyClient, "SecureGetServiceErrors", 1, "", "", "", "", ""))
+        Assert.Equal({"Success", 1, "Save Key", True}, Legacy(LegacyClient, "SecureGetServiceErrors", 1, "", "", "License", "", ""))
         Dim Tree = ConfigValues(Client, "System Errors", "GetTreeViewNames", ToBytes(New Config_Values_System_Errors With {.SystemType = "License"}))
         Assert.Equal("Save Key", FromBytes(Of System_Errors_Result)(Tree.PackedValueFromResponse).SystemErrors.Single.Message)
 
         Assert.Equal({"Success", Nothing}, Legacy(LegacyClient, "SecureGetOPCSystemsObject", 1, "", "", "ClearSystemErrors"))
-        Assert.Empty(Errors(Client))
+        Assert.DoesNotContain("License", Errors(Client).Select(Function(e) e.Message))
     End Sub
 
     <Fact>

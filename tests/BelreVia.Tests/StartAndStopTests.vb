@@ -44,4 +44,36 @@ Public Class StartAndStopTests
             End Try
         End Using
     End Sub
+
+    <Fact>
+    Public Sub WithAMasterUserSetSecureRequestsWithOtherCredentialsAreRefused()
+        Environment.SetEnvironmentVariable("FENREVEL_MASTER_USER", "admin")
+        Environment.SetEnvironmentVariable("FENREVEL_MASTER_PASSWORD", "c2VjcmV0")
+        Init()
+        StartTCP()
+        Try
+            Dim Client = Connect()
+            Dim LegacyClient = ConnectLegacy()
+            Assert.Equal({"Error", "Invalid Security Access to Delete Alarms"}, Legacy(LegacyClient, "SecureGetOPCSystemsObject", 1, "admin", "wrong", "ClearSystemErrors"))
+            Assert.Equal({"Error", "Invalid Security Access Killing License"}, Legacy(LegacyClient, "SecureGetOPCSystemsObject", 1, "", "", "KillLicense"))
+            Assert.Equal({"Invalid Security Access to Kill License"}, Legacy(LegacyClient, "GetOPCSystemsObject", 1, "KillLicense"))
+            Assert.Equal({"Error", "Invalid Security Access for Killing License"}, Legacy(LegacyClient, "SecureSetOPCSystemsObject", 1, "other", "c2VjcmV0", "LicenseInfo02", Nothing))
+            Assert.Equal({"Error", "Invalid Security Access for Killing License"}, Legacy(LegacyClient, "SecureSetOPCSystemsObject", 1, "other", "c2VjcmV0", "MaintenanceUpdate", Nothing))
+            Assert.Equal({"Error", "Invalid Security Access for System Errors"}, Legacy(LegacyClient, "SecureGetServiceErrors", 1, "admin", "", "", "", ""))
+            Assert.Equal({"Error", "Invalid Security Access Killing License"}, Send(Of String())(Client, 313, New Ver_User_Pass With {.UserName = "admin"}))
+            Assert.Equal({"Error", "Invalid Security Access for Killing License"}, Send(Of String())(Client, 312, New Set_With_OAS_Values With {.UserName = "x", .OASValues = {New OAS_Value(2)}}))
+            Assert.Equal({"Error", "Invalid Security Access for Killing License"}, Send(Of String())(Client, 20, New Maintenance_Update With {.UserName = "x"}))
+            Assert.Equal("Invalid Security Access for System Errors", Send(Of System_Errors_Result)(Client, 329, New Get_System_Errors).ErrorString)
+            Dim Properties As New Config_Values With {.ConfigType = "License", .PackedValueFromRequest = ToBytes(New Config_Sub_Values With {.MethodName = "GetProperties"})}
+            Assert.Equal("Invalid Security Access for Getting License Information", Send(Of Config_Values_Result)(Client, 65, Properties).ErrorString)
+
+            Assert.True(Send(Of System_Errors_Result)(Client, 329, New Get_System_Errors With {.UserName = "admin", .EncryptedPassword = "c2VjcmV0"}).Success)
+        Finally
+            StopTCP()
+            Environment.SetEnvironmentVariable("FENREVEL_MASTER_USER", Nothing)
+            Environment.SetEnvironmentVariable("FENREVEL_MASTER_PASSWORD", Nothing)
+            MasterUserName = Nothing
+            RemoveHostFiles()
+        End Try
+    End Sub
 End Class
