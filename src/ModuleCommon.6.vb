@@ -135,6 +135,7 @@ Partial Module ModuleCommon
                                 m_SystemErrors.Clear()
                                 m_SystemErrorCounts.Clear()
                                 m_SystemGroupErrorCounts.Clear()
+                                SystemErrorExists = False
                             End SyncLock
 
                         End SyncLock

@@ -58,6 +58,7 @@ Public Class ScreenAndErrorTests
 
         Assert.Equal({"Success", Nothing}, Legacy(LegacyClient, "SecureGetOPCSystemsObject", 1, "", "", "ClearSystemErrors"))
         Assert.DoesNotContain("License", Errors(Client).Select(Function(e) e.Message))
+        Assert.False(Send(Of Service_Status_And_Error_Status)(Client, 323, Nothing).SystemErrorExists)
     End Sub
 
     <Fact>

@@ -54,8 +54,6 @@ Public Class VersionAndStateTests
 
         Client = ConnectLegacy()
 
-        Client = ConnectLegacy()
-
         Assert.Equal({Expected}, Legacy(Client, "GetLicenseString", 1))
         Assert.Equal(Expected, CStr(Legacy(Client, "GetVersionInRuntimeAndLicenseString", 1)(2)))
         Assert.Equal({True, False, Expected}, Legacy(Client, "InRuntimeStoppedAndLicenseString", 1))
