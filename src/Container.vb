@@ -140,8 +140,8 @@ Public Class Container
 
                                 Dim ColumnDelimitedArray() As String = FileLine.Split(",")
 
-                                ' Rows with fewer than two fields are skipped.
-                                If ColumnDelimitedArray.Length >= 2 Then
+                                ' Rows without the IP address or port field are skipped.
+                                If ColumnDelimitedArray.Length > Math.Max(IpAddressFileColumn, PortFileColumn) Then
 
                                     Dim IpAddressValue As String = ColumnDelimitedArray(IpAddressFileColumn)
 
@@ -309,6 +309,7 @@ Public Class Container
                 ' than left running.
                 If Not p.HasExited Then p.Kill()
             End Using
+            p.Dispose()
         End If
         Return results.ToArray()
     End Function
@@ -329,6 +330,7 @@ Public Class Container
                 End While
                 If Not p.HasExited Then p.Kill()
             End Using
+            p.Dispose()
         End If
         Return result
     End Function

@@ -39,6 +39,7 @@ Public Class ContainerPort
 
     Sub New(portstring As String)
         _internalIP = Convert.ToInt32(portstring)
+        _externalIP = _internalIP
         _type = "manual"
     End Sub
 End Class

@@ -82,18 +82,21 @@ Public Class ClassByteConvert
                 Dim wcfcontext As WCFOperationContext = WCFOperationContext.Current
                 If wcfcontext Is Nothing Then
                     Dim p_BinaryFormatter = New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+                    p_BinaryFormatter.Binder = New OwnTypesBinder
                     Dim p_MemoryStream As New MemoryStream([data])
                     p_MemoryStream.Position = 0
                     Return CType(p_BinaryFormatter.Deserialize(p_MemoryStream), Object())
                 End If
             Catch
                 Dim p_BinaryFormatter = New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+                p_BinaryFormatter.Binder = New OwnTypesBinder
                 Dim p_MemoryStream As New MemoryStream([data])
                 p_MemoryStream.Position = 0
                 Return CType(p_BinaryFormatter.Deserialize(p_MemoryStream), Object())
             End Try
 
             Dim p_BinaryFormatter2 = New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+            p_BinaryFormatter2.Binder = New OwnTypesBinder
             Dim p_MemoryStream2 As New MemoryStream([data])
             p_MemoryStream2.Position = 0
             Return CType(p_BinaryFormatter2.Deserialize(p_MemoryStream2), Object())
@@ -106,6 +109,20 @@ Public Class ClassByteConvert
 
     End Function
 
+    ''' <summary>
+    ''' The object arrays of the wire carry primitives, strings and their arrays, which need no
+    ''' binding, and types of this program (ClassProperty.ePropInputType). FromByte binds those by
+    ''' name and refuses every other type.
+    ''' </summary>
+    Private Class OwnTypesBinder
+        Inherits System.Runtime.Serialization.SerializationBinder
+
+        Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+            Dim Found As Type = GetType(ClassByteConvert).Assembly.GetType(typeName)
+            If Found Is Nothing Then Throw New System.Runtime.Serialization.SerializationException("Type not allowed: " & typeName)
+            Return Found
+        End Function
+    End Class
 
 End Class
 

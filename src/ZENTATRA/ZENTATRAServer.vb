@@ -14,10 +14,13 @@ Namespace ZENTATRA
 
         Protected Const connectionQueue As Integer = 100
 
+        ' A request's declared length grows the receive buffer up to this size, no further.
+        Protected Const maxReceiveBufferSize As Integer = 65536
+
         Protected Const threadPoolMin As Integer = 500
         Protected nics As List(Of IPAddress) = New List(Of IPAddress)
         Protected listeners As List(Of ZENTATRAListener) = New List(Of ZENTATRAListener)
-        Protected m_tempRnd As Random = New Random
+        Protected m_tempRnd As Random = Random.Shared
 
 #End Region
 
@@ -64,6 +67,7 @@ Namespace ZENTATRA
                 Next
 
             Catch ex As Exception
+                Throw
             End Try
         End Sub
 
@@ -78,8 +82,8 @@ Namespace ZENTATRA
         End Sub
 
         Private Sub ProcessData(requestData As Byte(), state As ZENTATRAState)
-            Task.Run(
-                Sub()
+            state.Processing = state.Processing.ContinueWith(
+                Sub(previous As Task)
                     Dim returnData As Byte()
                     Try
 
@@ -148,18 +152,19 @@ Namespace ZENTATRA
                             Array.Copy(contentLength, 0, sendBytes, 12, contentLength.Length)
                             Array.Copy(returnData, 0, sendBytes, np2, returnData.Length)
 
-                            state.Stream.WriteAsync(sendBytes, 0, sendBytes.Length)
+                            state.Stream.Write(sendBytes, 0, sendBytes.Length)
                         Else
                             Dim sendBytes(returnData.Length + headerLength - 1) As Byte
 
                             Array.Copy(BitConverter.GetBytes(CDbl(returnData.Length)), 0, sendBytes, headerLength - 8, 8)
                             Array.Copy(returnData, 0, sendBytes, headerLength, returnData.Length)
 
-                            state.Stream.WriteAsync(sendBytes, 0, sendBytes.Length)
+                            state.Stream.Write(sendBytes, 0, sendBytes.Length)
                         End If
                         LogThreads()
 
                     Catch ex As Exception
+                        state.Client.Close()
                     End Try
                 End Sub)
         End Sub
@@ -172,7 +177,7 @@ Namespace ZENTATRA
                     ReadClientAsync(New ZENTATRAState(client))
                     AcceptConnection(listener)
                 Catch ex As Exception
-
+                    Task.Run(Sub() AcceptConnection(listener))
                 End Try
 
             End If
@@ -180,7 +185,13 @@ Namespace ZENTATRA
 
         Private Async Sub ReadClientAsync(state As ZENTATRAState)
             Try
-                Dim numberOfBytesRead As Integer = Await state.Stream.ReadAsync(state.Buffer, 0, state.Buffer.Length)
+                Dim numberOfBytesRead As Integer = state.Pending.Length
+                If numberOfBytesRead > 0 Then
+                    state.Buffer = state.Pending
+                    state.Pending = {}
+                Else
+                    numberOfBytesRead = Await state.Stream.ReadAsync(state.Buffer, 0, state.Buffer.Length)
+                End If
                 Try
                     Dim bufferOffset = 0
                     Dim contentByteLength As Integer = 0
@@ -237,7 +248,7 @@ Namespace ZENTATRA
                                 bufferOffset = 8
                             End If
 
-                            state.ReceiveBufferSize = CInt(state.ContentLength)
+                            state.ReceiveBufferSize = CInt(Math.Min(state.ContentLength, maxReceiveBufferSize))
                         End If
 
                         contentByteLength = numberOfBytesRead - bufferOffset
@@ -250,9 +261,11 @@ Namespace ZENTATRA
                         state.Data.AddRange(bytesRead)
                         state.BytesRead += bytesRead.Length
 
-                        If Not state.Stream.DataAvailable AndAlso state.BytesRead >= state.ContentLength Then
-                            Dim packet As Byte() = state.Data.ToArray()
+                        If state.BytesRead >= state.ContentLength Then
+                            Dim packet As Byte() = state.Data.GetRange(0, CInt(state.ContentLength)).ToArray()
+                            Dim nextRequest As Byte() = state.Data.Skip(packet.Length).ToArray()
                             state.Reset()
+                            state.Pending = nextRequest
 
                             If Not state.InvalidPacket Then
                                 ProcessData(packet, state)
@@ -261,15 +274,17 @@ Namespace ZENTATRA
 
                         ReadClientAsync(state)
 
+                    Else
+                        state.Processing.ContinueWith(Sub(previous) state.Client.Close())
                     End If
 
                     LogThreads()
                 Catch ex As Exception
                     LogThreads()
-
+                    state.Processing.ContinueWith(Sub(previous) state.Client.Close())
                 End Try
             Catch ex As Exception
-
+                state.Processing.ContinueWith(Sub(previous) state.Client.Close())
             End Try
         End Sub
 

@@ -21,6 +21,10 @@ Namespace ZENTATRA
         Public Buffer As Byte()
         Public ContentLength As Double = 0
         Public ID As Integer = 0
+        ' Bytes of the next request that came in the same read as the one before.
+        Public Pending As Byte() = {}
+        ' The requests of this connection are processed and answered in turn.
+        Public Processing As Task = Task.CompletedTask
 
 #Region "File Send"
         Private sendSize As Integer = 1024

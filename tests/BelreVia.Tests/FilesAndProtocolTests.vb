@@ -51,7 +51,32 @@ Public Class FilesAndProtocolTests
         Assert.Equal("0 / 0 Containers - Invalid License", Send(Of String)(Connect(), 344, Nothing))
         Assert.Equal({"0 / 0 Containers - Invalid License"}, Legacy(ConnectLegacy(Hybrid:=True), "GetLicenseString", 1))
         Assert.Equal({"0 / 0 Containers - Invalid License"}, Legacy(ConnectLegacy(), "GetLicenseString", 1))
+
+        ' Two requests in one write are answered in turn; the client's closed side closes the connection.
+        Using Client As New TcpClient("127.0.0.1", HostPort)
+            Client.ReceiveTimeout = 5000
+            Dim Stream = Client.GetStream
+            Dim Frames = LegacyFrame("GetVersion", 1).Concat(LegacyFrame("GetLicenseString", 1)).ToArray
+            Stream.Write(Frames, 0, Frames.Length)
+            Client.Client.Shutdown(SocketShutdown.Send)
+            Assert.Equal(311, LegacyReply(Stream)(0))
+            Assert.Equal({"0 / 0 Containers - Invalid License"}, LegacyReply(Stream))
+            Assert.Equal(0, Stream.Read(New Byte(7) {}, 0, 8))
+        End Using
     End Sub
+
+    Private Function LegacyFrame(Name As String, ParamArray Args As Object()) As Byte()
+        Dim Payload = ClassByteConvert.ToByte(1, Name, Args)
+        Return BitConverter.GetBytes(CDbl(Payload.Length)).Concat(Payload).ToArray
+    End Function
+
+    Private Function LegacyReply(Stream As NetworkStream) As Object()
+        Dim Header(7) As Byte
+        Stream.ReadExactly(Header, 0, 8)
+        Dim Payload(CInt(BitConverter.ToDouble(Header, 0)) - 1) As Byte
+        Stream.ReadExactly(Payload, 0, Payload.Length)
+        Return ClassByteConvert.FromByte(Payload)
+    End Function
 
     <Fact>
     Public Sub AFirstCommandThatIsNoVersionCommandDisablesTheConnection()
@@ -67,7 +92,7 @@ Public Class FilesAndProtocolTests
     End Sub
 
     <Fact>
-    Public Sub APacketWithAWrongHandshakeGetsNoReply()
+    Public Sub InvalidPacketsGetNoReply()
         Using Client As New TcpClient("127.0.0.1", HostPort)
             Client.ReceiveTimeout = 2000
             Dim Payload = ToBytes(New OASPacket With {.Version = 1, .CommandNumber = 300, .DataAsBytes = ToBytes(6)})
@@ -76,5 +101,14 @@ Public Class FilesAndProtocolTests
             Client.GetStream.Write(Frame, 0, Frame.Length)
             Assert.Throws(Of IOException)(Function() Client.GetStream.Read(New Byte(7) {}, 0, 8))
         End Using
+
+        ' A header longer than the data, or a type that is none of the wire's, closes the connection.
+        Using Client As New TcpClient("127.0.0.1", HostPort)
+            Client.ReceiveTimeout = 5000
+            Dim Frame = BitConverter.GetBytes(1.0).Concat(BitConverter.GetBytes(100)).Concat(New Byte(9) {}).ToArray
+            Client.GetStream.Write(Frame, 0, Frame.Length)
+            Assert.Equal(0, Client.GetStream.Read(New Byte(7) {}, 0, 8))
+        End Using
+        Assert.Throws(Of EndOfStreamException)(Function() Legacy(ConnectLegacy(), "GetVersion", 1, New List(Of String)))
     End Sub
 End Class

@@ -43,6 +43,22 @@ Public Class StartAndStopTests
                 RemoveHostFiles()
             End Try
         End Using
+
+        ' With the port taken, Main prints why it could not start, and ends.
+        Dim Taken As New TcpListener(Net.IPAddress.Any, HostPort)
+        Taken.Start()
+        Using Host As Process = Process.Start(StartInfo)
+            Try
+                Host.BeginErrorReadLine()
+                Assert.Equal("FENREVEL License Host Starting...", Host.StandardOutput.ReadLine())
+                Assert.StartsWith("Exception: ", Host.StandardOutput.ReadLine())
+                Assert.True(Host.WaitForExit(20000))
+            Finally
+                If Not Host.HasExited Then Host.Kill()
+                Taken.Stop()
+                RemoveHostFiles()
+            End Try
+        End Using
     End Sub
 
     <Fact>
