@@ -20,7 +20,7 @@ Namespace ZENTATRA
         Protected Const threadPoolMin As Integer = 500
         Protected nics As List(Of IPAddress) = New List(Of IPAddress)
         Protected listeners As List(Of ZENTATRAListener) = New List(Of ZENTATRAListener)
-        Protected m_tempRnd As Random = Random.Shared
+        Protected m_HandshakeRandom As Random = Random.Shared
 
 #End Region
 
@@ -103,7 +103,7 @@ Namespace ZENTATRA
 
                         'register tcp
                         Dim headerLength As Integer = 8
-                        Dim contentLength As Byte() = {}
+                        Dim headerBytes As Byte() = {}
 
                         If state.UseProtobuf Or state.UseHybrid Then
                             headerLength = 22
@@ -112,12 +112,12 @@ Namespace ZENTATRA
                         If state.UseProtobuf Or state.UseHybrid Then
                             Dim abOffset As Short = 0
                             If state.HandShakeOffset = 0 Then
-                                state.HandShakeOffset = CShort(m_tempRnd.Next((10000)))
+                                state.HandShakeOffset = CShort(m_HandshakeRandom.Next(10000))
                                 If state.HandShakeOffset = 0 Then state.HandShakeOffset = 4813 'reset just in that chance it is zero even though it shouldn't be
                                 abOffset = CShort(state.HandShakeOffset + 4811)
                             End If
 
-                            state.HandShake = m_tempRnd.Next(1073736821)
+                            state.HandShake = m_HandshakeRandom.Next(1073736821)
                             If state.HandShake = 0 Then state.HandShake = 1 'shouldn't be zero, but that's not a big deal
                             If state.UseProtobuf Then
                                 Dim serStream As IO.MemoryStream = New IO.MemoryStream
@@ -128,9 +128,9 @@ Namespace ZENTATRA
                                 TCPInit.Offset = abOffset
                                 TCPInit.Length = returnData.Length
                                 ProtoBuf.Serializer.Serialize(serStream, TCPInit)
-                                contentLength = serStream.ToArray
+                                headerBytes = serStream.ToArray
                             ElseIf state.UseHybrid Then
-                                contentLength = ClassByteConvert.ToByte(New Object() {
+                                headerBytes = ClassByteConvert.ToByte(New Object() {
                                     1,
                                     ModuleCommon.OPCSystemsVersionNumber,
                                     state.HandShake + state.ClientHandshake - state.HandShakeOffset,
@@ -140,17 +140,17 @@ Namespace ZENTATRA
                             End If
 
 
-                            Dim np2 As Integer = contentLength.Length + 12
+                            Dim payloadOffset As Integer = headerBytes.Length + 12
 
-                            Dim sendBytes As Byte() = New Byte(returnData.Length + np2 - 1) {}
+                            Dim sendBytes As Byte() = New Byte(returnData.Length + payloadOffset - 1) {}
                             If state.UseProtobuf Then
                                 Array.Copy(PacketVersionInBytes, sendBytes, 8)
                             ElseIf state.UseHybrid Then
                                 Array.Copy(HybridPacketVersionInBytes, sendBytes, 8)
                             End If
-                            Array.Copy(BitConverter.GetBytes(contentLength.Length), 0, sendBytes, 8, 4)
-                            Array.Copy(contentLength, 0, sendBytes, 12, contentLength.Length)
-                            Array.Copy(returnData, 0, sendBytes, np2, returnData.Length)
+                            Array.Copy(BitConverter.GetBytes(headerBytes.Length), 0, sendBytes, 8, 4)
+                            Array.Copy(headerBytes, 0, sendBytes, 12, headerBytes.Length)
+                            Array.Copy(returnData, 0, sendBytes, payloadOffset, returnData.Length)
 
                             state.Stream.Write(sendBytes, 0, sendBytes.Length)
                         Else
@@ -197,37 +197,37 @@ Namespace ZENTATRA
                     Dim contentByteLength As Integer = 0
                     If 0 < numberOfBytesRead Then
                         Dim invalidPacket As Boolean = False
-                        Dim contentType As Integer
+                        Dim requestHandshake As Integer
                         If state.BytesRead = 0 Then
 
                             Dim headerOne As Double = BitConverter.ToDouble(state.Buffer, 0)
                             If headerOne > 0 And headerOne < 3 Then
-                                Dim byteOffset As Integer = BitConverter.ToInt32(state.Buffer, 8)
-                                If byteOffset < 0 OrElse byteOffset > numberOfBytesRead - 12 Then
+                                Dim headerLength As Integer = BitConverter.ToInt32(state.Buffer, 8)
+                                If headerLength < 0 OrElse headerLength > numberOfBytesRead - 12 Then
                                     Throw New IO.InvalidDataException("Header length does not fit the received data.")
                                 End If
 
-                                Dim contentTypeBytes(byteOffset - 1) As Byte
-                                For i As Integer = 0 To byteOffset - 1
-                                    contentTypeBytes(i) = state.Buffer(12 + i)
+                                Dim headerBytes(headerLength - 1) As Byte
+                                For i As Integer = 0 To headerLength - 1
+                                    headerBytes(i) = state.Buffer(12 + i)
                                 Next
                                 If headerOne = 1 Then
-                                    Dim ser As Client_Send = ProtoBuf.Serializer.Deserialize(Of Client_Send)(New IO.MemoryStream(contentTypeBytes))
+                                    Dim ser As Client_Send = ProtoBuf.Serializer.Deserialize(Of Client_Send)(New IO.MemoryStream(headerBytes))
                                     state.ClientHandshake = ser.ClientHandshake
-                                    contentType = ser.Handshake
+                                    requestHandshake = ser.Handshake
                                     state.ContentLength = ser.Length
                                 ElseIf headerOne = 2 Then
-                                    Dim ser() As Object = ClassByteConvert.FromByte(contentTypeBytes)
+                                    Dim ser() As Object = ClassByteConvert.FromByte(headerBytes)
                                     state.ClientHandshake = CInt(ser(1))
-                                    contentType = CInt(ser(2))
+                                    requestHandshake = CInt(ser(2))
                                     state.ContentLength = CDbl(ser(3))
                                 End If
 
-                                If contentType <> 0 AndAlso contentType <> state.HandShake + 2184 Then
+                                If requestHandshake <> 0 AndAlso requestHandshake <> state.HandShake + 2184 Then
                                     invalidPacket = True
                                 End If
 
-                                bufferOffset = 12 + byteOffset
+                                bufferOffset = 12 + headerLength
 
                                 If headerOne = 1 Then
                                     state.UseProtobuf = True
@@ -235,7 +235,7 @@ Namespace ZENTATRA
                                     state.UseHybrid = True
                                 End If
 
-                                If contentType = 0 Then
+                                If requestHandshake = 0 Then
                                     state.HandShakeIsZero = True
                                 End If
 
