@@ -116,15 +116,15 @@ Public Class Container
                     ' FileLine Nothing, so Split throws into the catch below.
                     Dim IpAddressFileColumn As Integer = -1
                     Dim PortFileColumn As Integer = -1
-                    Dim LineInt As Integer = -1
+                    Dim FileColumnIndex As Integer = -1
 
                     For Each FileColumn As String In FileLine.Split(",")
-                        LineInt = LineInt + 1
+                        FileColumnIndex = FileColumnIndex + 1
                         If FileColumn.ToLower = "ip address" Then
-                            IpAddressFileColumn = LineInt
+                            IpAddressFileColumn = FileColumnIndex
                         End If
                         If FileColumn.ToLower = "port" Then
-                            PortFileColumn = LineInt
+                            PortFileColumn = FileColumnIndex
                         End If
                     Next
 
@@ -191,13 +191,13 @@ Public Class Container
                             ' The first field of each row is the container ID. IDs are joined with
                             ' spaces so that one docker inspect call covers all of them: " abc
                             ' def" becomes "inspect abc def".
-                            Dim lineArrray As String() = Line.Split(" ".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
+                            Dim lineArray As String() = Line.Split(" ".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
 
                             [Step] = 7
-                            Dim Container As String = lineArrray(0)
+                            Dim ContainerID As String = lineArray(0)
 
                             [Step] = 8
-                            dockerInspectCommand = dockerInspectCommand & " " & Container
+                            dockerInspectCommand = dockerInspectCommand & " " & ContainerID
 
                         End If
                     Next

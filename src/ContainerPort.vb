@@ -1,16 +1,16 @@
 Public Class ContainerPort
-    Private _internalIP As Integer
-    Private _externalIP As Integer
+    Private _internalPort As Integer
+    Private _externalPort As Integer
     Private _type As String
 
-    Public ReadOnly Property internalIP() As Integer
+    Public ReadOnly Property internalPort() As Integer
         Get
-            Return _internalIP
+            Return _internalPort
         End Get
     End Property
-    Public ReadOnly Property externalIP() As Integer
+    Public ReadOnly Property externalPort() As Integer
         Get
-            Return _externalIP
+            Return _externalPort
         End Get
     End Property
     Public ReadOnly Property type() As String
@@ -26,20 +26,20 @@ Public Class ContainerPort
     Sub New(portstring As String, portmap As String)
         Dim vals() As String = portstring.Split("/")
 
-        _internalIP = Integer.Parse(vals(0))
-        _externalIP = _internalIP
+        _internalPort = Integer.Parse(vals(0))
+        _externalPort = _internalPort
         _type = vals(1)
         If Not String.IsNullOrEmpty(portmap) Then
             Dim maps = Newtonsoft.Json.Linq.JArray.Parse(portmap)
             If maps.Count > 0 Then
-                _externalIP = Integer.Parse(maps(0)("HostPort").ToString)
+                _externalPort = Integer.Parse(maps(0)("HostPort").ToString)
             End If
         End If
     End Sub
 
     Sub New(portstring As String)
-        _internalIP = Convert.ToInt32(portstring)
-        _externalIP = _internalIP
+        _internalPort = Convert.ToInt32(portstring)
+        _externalPort = _internalPort
         _type = "manual"
     End Sub
 End Class

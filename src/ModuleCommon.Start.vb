@@ -86,7 +86,7 @@ Partial Module ModuleCommon
                 Dim Nodes As New SortedList
                 For Each RunningContainer In Running
                     If RunningContainer.ports.Count > 0 Then
-                        Dim NodeAndPort As New ClassNetworkNodeAndPort(RunningContainer.IPAddress, RunningContainer.ports(0).internalIP)
+                        Dim NodeAndPort As New ClassNetworkNodeAndPort(RunningContainer.IPAddress, RunningContainer.ports(0).internalPort)
                         Nodes(NodeAndPort.KeyName) = NodeAndPort
                     End If
                 Next
