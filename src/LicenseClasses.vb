@@ -162,7 +162,7 @@ Friend Class ClassClientNetworkNode
     Private Sub Init()
         ProcessValuesTimer.Change(1000, 1000)
     End Sub
-    Friend Sub PreparForKill()
+    Friend Sub PrepareForKill()
         ProcessValuesTimer.Change(-1, -1)
     End Sub
 
@@ -259,7 +259,6 @@ Friend Class ClassClientNetworkNode
             Try
                 If m_NodeOPCSystemsVersion < 1 Then
                     m_OPCWCF = Nothing
-                    Dim newURI As String = Guid.NewGuid.ToString()
 
                     If Not CheckNetwork() Then
                         m_OPCWCF = Nothing
@@ -269,9 +268,9 @@ Friend Class ClassClientNetworkNode
                         Exit Sub
                     End If
 
-                    Dim chnl_factory As New ZENTATRA.ZENTATRAClient
-                    chnl_factory.Connect(NetworkNode, m_TCPPortNumber)
-                    m_OPCWCF = chnl_factory
+                    Dim NewClient As New ZENTATRA.ZENTATRAClient
+                    NewClient.Connect(NetworkNode, m_TCPPortNumber)
+                    m_OPCWCF = NewClient
                 End If
                 If m_OPCWCF IsNot Nothing Then
                     Dim badSend As Boolean = False

@@ -109,7 +109,7 @@ Partial Module ModuleCommon
         Dim Nodes As SortedList = m_RunningNodes
         For Each Key As String In m_ListOfContainers.Keys.Cast(Of String).ToList
             If Not Nodes.Contains(Key) Then
-                CType(m_ListOfContainers(Key), ClassClientNetworkNode).PreparForKill()
+                CType(m_ListOfContainers(Key), ClassClientNetworkNode).PrepareForKill()
                 m_ListOfContainers.Remove(Key)
             End If
         Next
