@@ -15,8 +15,8 @@ Public Class ClassOASProperties
         m_TagProps.Add(New ClassProperty("MoveLicense", "", "", GetType(Object), Nothing, ClassProperty.ePropInputType.ButtonMoveLicense, "Visible,!EnableDemoMode.IsChecked"))
 
         'OASHost fields
-        m_TagProps.Add(New ClassProperty("EnableDemoMode", "HideMe", "", GetType(Boolean), CBool(False)))
-        m_TagProps.Add(New ClassProperty("MaintenanceExpired", "HideMe", "", GetType(Boolean), CBool(False)))
+        m_TagProps.Add(New ClassProperty("EnableDemoMode", "HideMe", "", GetType(Boolean), False))
+        m_TagProps.Add(New ClassProperty("MaintenanceExpired", "HideMe", "", GetType(Boolean), False))
 
         'Manual activation info
         m_TagProps.Add(New ClassProperty("LicenseCode", "License Code", $"Copy and paste this code to {OEM_Support_Email} for manual activation.", GetType(String), "", ClassProperty.ePropInputType.AutoTextReadOnly))
@@ -51,9 +51,9 @@ Public Class ClassOASProperties
 
             'Selected item
             If eVals = SelectedItem Then
-                EnumValues(cnt) = CStr(1)
+                EnumValues(cnt) = "1"
             Else
-                EnumValues(cnt) = CStr(0)
+                EnumValues(cnt) = "0"
             End If
             cnt += 1
             LoadVal += 1
@@ -66,16 +66,16 @@ Public Class ClassOASProperties
     Public Function ConvertPropertiesToArray(Props As List(Of ClassProperty), Version As Integer, UseProtobuf As Boolean) As Object
         'Build proprety array to send back to clients
         Dim TProp As New ClassProperty
-        Dim PropVals1(Props.Count - 1) As String
-        Dim PropVals2(Props.Count - 1) As String
-        Dim PropVals3(Props.Count - 1) As String
-        Dim PropVals4(Props.Count - 1) As Type
-        Dim PropVals5(Props.Count - 1) As String
-        Dim PropVals6(Props.Count - 1) As Object
-        Dim PropVals7(Props.Count - 1) As ClassProperty.ePropInputType
-        Dim PropVals8(Props.Count - 1) As String
-        Dim PropVals9 As String()
-        Dim PropVals10(Props.Count - 1) As String
+        Dim PropNames(Props.Count - 1) As String
+        Dim PropDescriptions(Props.Count - 1) As String
+        Dim PropHelps(Props.Count - 1) As String
+        Dim PropTypes(Props.Count - 1) As Type
+        Dim PropTypeNames(Props.Count - 1) As String
+        Dim PropValues(Props.Count - 1) As Object
+        Dim PropInputTypes(Props.Count - 1) As ClassProperty.ePropInputType
+        Dim PropBindings(Props.Count - 1) As String
+        Dim PropEnumValues As String()
+        Dim PropUnits(Props.Count - 1) As String
         Dim ProtoPropVals(Props.Count - 1) As OAS_Property
         Dim cnt As Integer
 
@@ -91,12 +91,12 @@ Public Class ClassOASProperties
                 NextProp.Units = TProp.PropUnits
             Else
                 'Retrieve and initialize all the OASPROperty items
-                PropVals1(cnt) = TProp.PropName
-                PropVals2(cnt) = TProp.PropDescription
-                PropVals3(cnt) = TProp.PropHelp
-                PropVals7(cnt) = TProp.PropInputType
-                PropVals8(cnt) = TProp.PropBinding
-                PropVals10(cnt) = TProp.PropUnits
+                PropNames(cnt) = TProp.PropName
+                PropDescriptions(cnt) = TProp.PropDescription
+                PropHelps(cnt) = TProp.PropHelp
+                PropInputTypes(cnt) = TProp.PropInputType
+                PropBindings(cnt) = TProp.PropBinding
+                PropUnits(cnt) = TProp.PropUnits
             End If
 
             'For version 2 or greater prop types are strings, version 1 is reflection info
@@ -112,33 +112,33 @@ Public Class ClassOASProperties
                 Dim TestVal As String = TProp.PropValue.ToString
 
                 'Three entries per value
-                ReDim Preserve PropVals9(EnumSettings.Length * 3 - 1)
+                ReDim Preserve PropEnumValues(EnumSettings.Length * 3 - 1)
                 Dim cnt3 As Integer = 0
 
                 For Each finfo In EnumSettings
                     'Variant type
-                    PropVals9(cnt3) = CStr(Convert.ChangeType(finfo.GetValue(TProp.PropValue), GetType(UInt64)))
+                    PropEnumValues(cnt3) = CStr(Convert.ChangeType(finfo.GetValue(TProp.PropValue), GetType(UInt64)))
                     cnt3 += 1
 
                     'Display Name used by HTML
-                    PropVals9(cnt3) = finfo.Name.ToString
+                    PropEnumValues(cnt3) = finfo.Name.ToString
                     cnt3 += 1
 
                     'Selected item
                     If finfo.Name.ToString = TestVal Then
-                        PropVals9(cnt3) = "1"
+                        PropEnumValues(cnt3) = "1"
                     Else
-                        PropVals9(cnt3) = "0"
+                        PropEnumValues(cnt3) = "0"
                     End If
                     cnt3 += 1
                 Next
 
                 If UseProtobuf Then
                     NextProp.PropertyType = GetType(Enumerable).ToString
-                    NextProp.OASValue = New OAS_Value(PropVals9)
+                    NextProp.OASValue = New OAS_Value(PropEnumValues)
                 Else
-                    PropVals4(cnt) = GetType(Enumerable)
-                    PropVals6(cnt) = PropVals9
+                    PropTypes(cnt) = GetType(Enumerable)
+                    PropValues(cnt) = PropEnumValues
                 End If
 
             Else
@@ -151,16 +151,16 @@ Public Class ClassOASProperties
 
                     NextProp.OASValue = New OAS_Value(TProp.PropValue)
                 Else
-                    PropVals4(cnt) = TProp.PropType
-                    PropVals6(cnt) = TProp.PropValue
+                    PropTypes(cnt) = TProp.PropType
+                    PropValues(cnt) = TProp.PropValue
                 End If
             End If
 
             If Version >= 2 AndAlso Not UseProtobuf Then
-                If PropVals4(cnt) Is Nothing Then
-                    PropVals5(cnt) = "blank"
+                If PropTypes(cnt) Is Nothing Then
+                    PropTypeNames(cnt) = "blank"
                 Else
-                    PropVals5(cnt) = PropVals4(cnt).ToString
+                    PropTypeNames(cnt) = PropTypes(cnt).ToString
                 End If
             End If
 
@@ -174,22 +174,22 @@ Public Class ClassOASProperties
         If UseProtobuf Then
             Return ProtoPropVals
         Else
-            'Version 2 passes the PropVals5 string value instead of the type.
+            'Version 2 passes the PropTypeNames string value instead of the type.
             'We need to send all for backwards compatibile until the next major release of
             'OASHOST along with OASOTG
             Dim RetVal(8) As Object
-            RetVal(0) = PropVals1
-            RetVal(1) = PropVals2
-            RetVal(2) = PropVals3
+            RetVal(0) = PropNames
+            RetVal(1) = PropDescriptions
+            RetVal(2) = PropHelps
             If Version >= 2 Then
-                RetVal(3) = PropVals5
+                RetVal(3) = PropTypeNames
             Else
-                RetVal(3) = PropVals4
+                RetVal(3) = PropTypes
             End If
-            RetVal(4) = PropVals6
-            RetVal(5) = PropVals7  ' <- using integer as return to not try to load another driver
-            RetVal(6) = PropVals8
-            RetVal(7) = PropVals10
+            RetVal(4) = PropValues
+            RetVal(5) = PropInputTypes  ' <- using integer as return to not try to load another driver
+            RetVal(6) = PropBindings
+            RetVal(7) = PropUnits
             Return RetVal
         End If
     End Function
