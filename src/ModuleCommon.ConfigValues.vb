@@ -30,7 +30,7 @@ Partial Module ModuleCommon
                 ConfigVersion = sv.Version
                 MethodName = sv.MethodName
             Else
-                ValuesArray = CType(ClassByteConvert.FromByte(PackedValueFromRequest), Object())
+                ValuesArray = ClassByteConvert.FromByte(PackedValueFromRequest)
                 ConfigVersion = CInt(ValuesArray(0))
                 MethodName = CStr(ValuesArray(1))
             End If
@@ -42,15 +42,15 @@ Partial Module ModuleCommon
                     Select Case ConfigType
                         Case "System Errors"
                             If UseProtobuf = True Then
-                                Dim s3 As Config_Values_System_Errors = ProtoBuf.Serializer.Deserialize(Of Config_Values_System_Errors)(New MemoryStream(sv.PackedValueFromRequest))
-                                Dim response3 As System_Errors_Result = CType(GetServiceErrors(SecUserName, SecPasswordEncrypted, s3.SystemType, s3.Group, s3.Category, 1, True), System_Errors_Result)
-                                If response3.Success = True Then
-                                    Dim MS3 As New MemoryStream
-                                    ProtoBuf.Serializer.Serialize(Of System_Errors_Result)(MS3, response3)
-                                    PackedValueFromResponse.PackedValueFromResponse = MS3.ToArray
+                                Dim ErrorsRequest As Config_Values_System_Errors = ProtoBuf.Serializer.Deserialize(Of Config_Values_System_Errors)(New MemoryStream(sv.PackedValueFromRequest))
+                                Dim ErrorsResult As System_Errors_Result = CType(GetServiceErrors(SecUserName, SecPasswordEncrypted, ErrorsRequest.SystemType, ErrorsRequest.Group, ErrorsRequest.Category, 1, True), System_Errors_Result)
+                                If ErrorsResult.Success = True Then
+                                    Dim ms As New MemoryStream
+                                    ProtoBuf.Serializer.Serialize(Of System_Errors_Result)(ms, ErrorsResult)
+                                    PackedValueFromResponse.PackedValueFromResponse = ms.ToArray
                                     PackedValueFromResponse.Success = True
                                 Else
-                                    PackedValueFromResponse.ErrorString = response3.ErrorString
+                                    PackedValueFromResponse.ErrorString = ErrorsResult.ErrorString
                                 End If
                                 Return PackedValueFromResponse
                             Else
@@ -106,8 +106,7 @@ Partial Module ModuleCommon
                                     PackedValueFromResponse.PackedValueFromResponse = ms.ToArray
                                     PackedValueFromResponse.Success = True
                                 Else
-                                    Dim Errstr As String = CStr(lvr(1))
-                                    PackedValueFromResponse.ErrorString = Errstr
+                                    PackedValueFromResponse.ErrorString = CStr(lvr(1))
                                 End If
                                 Return PackedValueFromResponse
                             Else
