@@ -4,7 +4,7 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports Xunit
 
-' Job 12: the engines named in containers.csv get their licence, and GetLicenseString counts them.
+' The engines named in containers.csv get their licence, and GetLicenseString counts them.
 <Collection("Host")>
 Public Class EngineContainerTests
     <Fact>

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Net.Sockets
 Imports Xunit
 
-' Job 11, the licence and GUID files, and the framing and handshake rules of protocol.md.
+' The licence and GUID files, and the framing and handshake rules of protocol.md.
 <Collection("Host")>
 Public Class FilesAndProtocolTests
     <Fact>

@@ -3,7 +3,7 @@ Imports System.Reflection
 Imports System.Runtime.Serialization.Formatters.Binary
 Imports Xunit
 
-' Jobs 4 and 5: the licence code for manual activation, and the refusals of a licence key.
+' The licence code for manual activation, and the refusals of a licence key.
 ' No valid key is made: the keys below are built only to reach each refusal.
 <Collection("Host")>
 Public Class LicenceCodeAndKeyTests

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-' Jobs 6, 7 and 10: maintenance expiry, killing the licence, rescanning the licence file.
+' Maintenance expiry, killing the licence, rescanning the licence file.
 <Collection("Host")>
 Public Class MaintenanceAndKillTests
     Private Const Marker As String = "HEKWN37813"

@@ -1,6 +1,6 @@
 Imports Xunit
 
-' Jobs 8 and 9: the licence screen and the system errors.
+' The licence screen and the system errors.
 <Collection("Host")>
 Public Class ScreenAndErrorTests
     Private Shared Function ConfigValues(Client As BelreVia.ZENTATRA.ZENTATRAClient, ConfigType As String, MethodName As String, Optional Request As Byte() = Nothing) As Config_Values_Result

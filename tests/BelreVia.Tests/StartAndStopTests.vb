@@ -4,7 +4,7 @@ Imports System.Net.Sockets
 Imports BelreVia.ZENTATRA
 Imports Xunit
 
-' Job 1: start and stop. Outside the "Host" collection, so the port is free.
+' Start and stop. Outside the "Host" collection, so the port is free.
 <Collection("Process")>
 Public Class StartAndStopTests
     <Fact>

@@ -1,7 +1,7 @@
 Imports System.Runtime.InteropServices
 Imports Xunit
 
-' Jobs 2 and 3 on a host without a licence file.
+' Version and licence state on a host without a licence file.
 <Collection("Host")>
 Public Class VersionAndStateTests
     <Fact>
